@@ -1,0 +1,9 @@
+namespace TorbeRo
+{
+    /// <summary>
+    /// Without RunInstaller(true) or an Installer base, setup tools never run this class.
+    /// </summary>
+    public class PlaceholderInstaller
+    {
+    }
+}
