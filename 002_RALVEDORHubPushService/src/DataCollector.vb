@@ -325,7 +325,7 @@ Public Class DataCollector
         End Set
     End Property
 
-    Public Property SyncID() As Integer Implements IStreamMetadata.SyncID
+    Public Property SyncID() As Integer Implements IStreamMetadata.SyncID, IServiceDatabase.SyncID
         Get
             Return _SyncID
         End Get
