@@ -1,6 +1,7 @@
 #!/usr/bin/env bash
 # Starts (or stops) the stand-in hosts on this machine: PostgreSQL with the SQL Server stand-in
-# in front of it on 127.0.0.1:14330. Usage: stubs/hosts.sh start|stop
+# in front of it on 127.0.0.1:14330 and the loopback Kerberos realm. The programs and tests take
+# their environment from $run/env. Usage: stubs/hosts.sh start|stop
 set -euo pipefail
 here=$(cd "$(dirname "$0")" && pwd)
 run=${RALVEDOR_RUN:-/tmp/ralvedor-run}
@@ -31,6 +32,7 @@ start() {
   runuser -u postgres -- "$pgbin/pg_ctl" -D "$run/pg" -l "$run/pg/postgres.log" -w \
     -o "-p 54330 -k $run/pg -c listen_addresses=127.0.0.1" start >/dev/null
   dotnet build "$here/SqlServerStandIn" -o "$run/sqlserver" >"$run/sqlserver-build.log"
+  "$here/kerberos.sh" "$run" 14330
   nohup dotnet "$run/sqlserver/SqlServerStandIn.dll" >"$run/sqlserver.log" 2>&1 &
   echo $! >"$run/sqlserver.pid"
   wait_port 14330

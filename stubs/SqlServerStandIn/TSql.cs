@@ -129,7 +129,7 @@ public class TSql : IDisposable
 
     private void CreateProcedure(string batch)
     {
-        Match m = Regex.Match(batch, $@"^CREATE\s+(?:OR\s+ALTER\s+)?PROC(?:EDURE)?\s+({Name})\s*\(?(.*?)\)?\s+AS\s+(.*)$", Options);
+        Match m = Regex.Match(batch, $@"^CREATE\s+(?:OR\s+ALTER\s+)?PROC(?:EDURE)?\s+({Name})(.*?)\s+AS\s+(.*)$", Options);
         if (!m.Success) throw new InvalidOperationException("Incorrect syntax near 'PROCEDURE'.");
         string body = m.Groups[3].Value.Trim();
         Match block = Regex.Match(body, @"^BEGIN\b(.*)\bEND\s*;?$", Options);
@@ -137,7 +137,8 @@ public class TSql : IDisposable
             "INSERT INTO sys.tds_procedures (name, params, body) VALUES (@name, @params, @body) " +
             "ON CONFLICT (name) DO UPDATE SET params = EXCLUDED.params, body = EXCLUDED.body", pg);
         command.Parameters.AddWithValue("name", ProcedureName(m.Groups[1].Value));
-        command.Parameters.AddWithValue("params", m.Groups[2].Value);
+        string parameters = m.Groups[2].Value.Trim();
+        command.Parameters.AddWithValue("params", parameters.StartsWith('(') && parameters.EndsWith(')') ? parameters[1..^1] : parameters);
         command.Parameters.AddWithValue("body", block.Success ? block.Groups[1].Value : body);
         command.ExecuteNonQuery();
     }
