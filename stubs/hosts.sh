@@ -1,7 +1,9 @@
 #!/usr/bin/env bash
 # Starts (or stops) the stand-in hosts on this machine: PostgreSQL with the SQL Server stand-in
-# in front of it on 127.0.0.1:14330 and the loopback Kerberos realm. The programs and tests take
-# their environment from $run/env. Usage: stubs/hosts.sh start|stop
+# in front of it on 127.0.0.1:14330, the loopback Kerberos realm, the hub stand-in on
+# localhost:18080 and Debian's aiosmtpd as the mail server on localhost:12525 (it prints each mail
+# into $run/smtp.log). The programs and tests take their environment from $run/env.
+# Usage: stubs/hosts.sh start|stop
 set -euo pipefail
 here=$(cd "$(dirname "$0")" && pwd)
 run=${RALVEDOR_RUN:-/tmp/ralvedor-run}
@@ -35,7 +37,12 @@ start() {
   "$here/kerberos.sh" "$run" 14330
   nohup dotnet "$run/sqlserver/SqlServerStandIn.dll" >"$run/sqlserver.log" 2>&1 &
   echo $! >"$run/sqlserver.pid"
-  wait_port 14330
+  dotnet build "$here/HubStandIn" -o "$run/hub-bin" >"$run/hub-build.log"
+  (cd "$run" && nohup dotnet hub-bin/HubStandIn.dll >"$run/hub.log" 2>&1 & echo $! >"$run/hub.pid")
+  nohup /usr/bin/python3 -u -m aiosmtpd -n -l localhost:12525 -c aiosmtpd.handlers.Debugging >"$run/smtp.log" 2>&1 &
+  echo $! >"$run/smtp.pid"
+  echo "export MONO_IOMAP=all MONO_EVENTLOG_TYPE=local:$run/eventlog" >>"$run/env"
+  wait_port 14330 && wait_port 18080 && wait_port 12525
 }
 
 case "${1:-}" in

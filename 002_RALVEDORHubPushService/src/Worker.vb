@@ -51,10 +51,9 @@ Public Class Worker
             With objSendMail
                 .SendServiceMail("RALVEDOR Hub Push Service Started", "Informational message: RALVEDOR Hub Push Service Started at " & DateTime.Now() & " on agent " & Environment.MachineName.ToString & "." + Environment.NewLine + "No further action required.")
             End With
-            ' With four processors this allows six worker and six completion-port threads. A count
-            ' below the processor count, as with one processor, is rejected and the limits stay
-            ' unchanged.
-            ThreadPool.SetMaxThreads((Environment.ProcessorCount - 1) * 2, (Environment.ProcessorCount - 1) * 2)
+            ' The thread pool keeps its default limits: each upload blocks a pool thread while the
+            ' web request waits on further pool threads, so a cap at or below the number of uploads
+            ' under way (two threads on two processors) stalls every push.
             Do While m_booMustStop = False
 
                 arylstWorkList = objDataCollector.ListNewData()

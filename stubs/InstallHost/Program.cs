@@ -36,10 +36,18 @@ static class Program
         }
         var state = new Hashtable();
         var done = new List<Installer>();
+        var services = new List<ServiceInstaller>();
         try
         {
             foreach (Installer installer in installers.SelectMany(Flatten))
             {
+                // Registering a service and its account is the service control manager's part, done
+                // below; Mono's ServiceInstaller and ServiceProcessInstaller throw NotImplementedException.
+                if (installer is ServiceInstaller || installer is ServiceProcessInstaller)
+                {
+                    services.AddRange(new[] { installer }.OfType<ServiceInstaller>());
+                    continue;
+                }
                 installer.Context = context;
                 installer.Install(state);
                 done.Add(installer);
@@ -56,7 +64,7 @@ static class Program
             }
             return 1;
         }
-        foreach (ServiceInstaller service in done.OfType<ServiceInstaller>())
+        foreach (ServiceInstaller service in services)
         {
             using (RegistryKey key = Registry.LocalMachine.CreateSubKey(@"SYSTEM\CurrentControlSet\Services\" + service.ServiceName))
                 key.SetValue("ImagePath", "\"" + path + "\"");
