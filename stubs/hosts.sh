@@ -2,7 +2,7 @@
 # Starts (or stops) the stand-in hosts on this machine: PostgreSQL with the SQL Server stand-in
 # in front of it on 127.0.0.1:14330, the loopback Kerberos realm, the hub stand-in on
 # localhost:18080 and Debian's aiosmtpd as the mail server on localhost:12525 (it prints each mail
-# into $run/smtp.log). The programs and tests take their environment from $run/env.
+# into $run/smtp.log), and the DPAPI stand-in in a copy of Mono's config folder. The programs and tests take their environment from $run/env.
 # Usage: stubs/hosts.sh start|stop
 set -euo pipefail
 here=$(cd "$(dirname "$0")" && pwd)
@@ -38,10 +38,15 @@ start() {
   nohup dotnet "$run/sqlserver/SqlServerStandIn.dll" >"$run/sqlserver.log" 2>&1 &
   echo $! >"$run/sqlserver.pid"
   dotnet build "$here/HubStandIn" -o "$run/hub-bin" >"$run/hub-build.log"
-  (cd "$run" && nohup dotnet hub-bin/HubStandIn.dll >"$run/hub.log" 2>&1 & echo $! >"$run/hub.pid")
+  (cd "$run"; nohup dotnet hub-bin/HubStandIn.dll >"$run/hub.log" 2>&1 & echo $! >"$run/hub.pid")
   nohup /usr/bin/python3 -u -m aiosmtpd -n -l localhost:12525 -c aiosmtpd.handlers.Debugging >"$run/smtp.log" 2>&1 &
   echo $! >"$run/smtp.pid"
-  echo "export MONO_IOMAP=all MONO_EVENTLOG_TYPE=local:$run/eventlog" >>"$run/env"
+  # The DPAPI stand-in, registered as DataProtectionConfigurationProvider in a copy of Mono's config.
+  dotnet build "$here/DpapiStandIn" -o "$run/dpapi" >"$run/dpapi-build.log"
+  mkdir -p "$run/monocfg" && cp -r /etc/mono "$run/monocfg/mono"
+  sed -i 's|type="System.Configuration.DpapiProtectedConfigurationProvider, [^"]*"|type="DpapiStandIn.DataProtectionConfigurationProvider, DpapiStandIn"|' \
+    "$run/monocfg/mono/4.5/machine.config"
+  echo "export MONO_IOMAP=all MONO_EVENTLOG_TYPE=local:$run/eventlog MONO_CFG_DIR=$run/monocfg MONO_PATH=$run/dpapi" >>"$run/env"
   wait_port 14330 && wait_port 18080 && wait_port 12525
 }
 

@@ -156,13 +156,20 @@ namespace RALVEDORHubPushServiceClient
         {
             using (var dialog = new OpenFileDialog { Filter = "Configuration files (*.config)|*.config|All files (*.*)|*.*" })
             {
-                if (dialog.ShowDialog(this) != DialogResult.OK) return;
-                // PopulateConfiguration reads the manager's file, so it points at the template while
-                // the window is filled, and at the service's config again for the next save.
-                cfg.ApplicationConfigPath = dialog.FileName;
-                cfg.LoadTemplate(this, dialog.FileName);
-                cfg.ApplicationConfigPath = serviceConfigPath;
+                if (dialog.ShowDialog(this) == DialogResult.OK)
+                    LoadTemplate(dialog.FileName);
             }
+        }
+
+        /// <summary>
+        /// PopulateConfiguration reads the manager's file, so it points at the template while the
+        /// window is filled, and at the service's config again for the next save.
+        /// </summary>
+        internal void LoadTemplate(string fileName)
+        {
+            cfg.ApplicationConfigPath = fileName;
+            cfg.LoadTemplate(this, fileName);
+            cfg.ApplicationConfigPath = serviceConfigPath;
         }
 
         private void btnEncrypt_Click(object sender, EventArgs e)
