@@ -1,5 +1,6 @@
 // Stand-in for SQL Server Management Objects (SMO): the served SMO takes another SqlConnection type
 // and cannot load under Mono, so this holds only Server, ServerConnection and ExecuteNonQuery.
+using System;
 using System.Data;
 using System.Data.SqlClient;
 using System.Text;
@@ -32,7 +33,7 @@ namespace Microsoft.SqlServer.Management.Common
                 if (batch.ToString().Trim().Length > 0)
                 {
                     using (var command = new SqlCommand(batch.ToString(), connection))
-                        affected += command.ExecuteNonQuery();
+                        affected += Math.Max(0, command.ExecuteNonQuery());
                 }
                 batch.Clear();
             }
