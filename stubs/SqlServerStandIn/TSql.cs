@@ -46,13 +46,12 @@ public class TSql : IDisposable
         w.Database(database, old);
     }
 
-    /// <summary>Creates a database (when asked) and the objects every database of the stand-in holds.</summary>
-    public static void Setup(string server, string database, bool createDatabase)
+    /// <summary>Creates a database (master only when missing) with the objects every database of the stand-in holds.</summary>
+    public static void Setup(string server, string database)
     {
         string pgName = database.ToLowerInvariant();
-        if (createDatabase)
+        using (var admin = new NpgsqlConnection(Connection(server, "postgres")))
         {
-            using var admin = new NpgsqlConnection(Connection(server, "postgres"));
             admin.Open();
             using var exists = new NpgsqlCommand("SELECT count(*) FROM pg_database WHERE datname = @name", admin);
             exists.Parameters.AddWithValue("name", pgName);
@@ -189,7 +188,7 @@ public class TSql : IDisposable
             if ((m = Regex.Match(s, $@"^USE\s+({Name})$", Options)).Success)
                 Use(Regex.Replace(m.Groups[1].Value, @"[\[\]]", ""), w);
             else if ((m = Regex.Match(s, $@"^CREATE\s+DATABASE\s+({Name})$", Options)).Success)
-                Setup(server, Regex.Replace(m.Groups[1].Value, @"[\[\]]", ""), createDatabase: true);
+                Setup(server, Regex.Replace(m.Groups[1].Value, @"[\[\]]", ""));
             else if ((m = Regex.Match(s, @"^DECLARE\s+@(\w+)\s+[\w\s(),]+?(?:=\s*(.+))?$", Options)).Success)
                 vars[m.Groups[1].Value] = m.Groups[2].Success ? Scalar(m.Groups[2].Value, vars) : DBNull.Value;
             else if ((m = Regex.Match(s, @"^(?:SET|SELECT)\s+@(\w+)\s*=\s*(.+)$", Options)).Success)

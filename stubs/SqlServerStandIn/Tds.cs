@@ -19,7 +19,7 @@ public static class Program
     {
         string file = args.Length > 0 ? args[0] : Path.Combine(AppContext.BaseDirectory, "settings.json");
         var settings = JsonSerializer.Deserialize<Settings>(File.ReadAllText(file));
-        TSql.Setup(settings.Postgres, "master", createDatabase: true);
+        TSql.Setup(settings.Postgres, "master");
         var listener = new TcpListener(IPAddress.Loopback, settings.Port);
         listener.Start();
         Console.WriteLine($"SQL Server stand-in listening on 127.0.0.1:{settings.Port}");
@@ -31,13 +31,12 @@ public static class Program
     }
 }
 
-/// <summary>One result of a statement: its columns and rows, or only a row count.</summary>
+/// <summary>One result set of a statement: its columns and rows.</summary>
 public class Result
 {
     public string[] Names;
     public Type[] Types;
     public List<object[]> Rows;
-    public long Count = -1;
 }
 
 /// <summary>Builds the token stream of one answer and sends it in packets of the agreed size.</summary>
