@@ -100,7 +100,7 @@ namespace RALVEDORHubPush.Tests
         public void The_sql_communicator_tests_connections_and_lists_what_the_service_database_holds()
         {
             int syncId = ServiceDatabase.Register("ClientCheck", "client-project", 5);
-            ServiceDatabase.Query($"UPDATE dbo.RALVEDORHubSync SET Response = N'pushed 4 rows' WHERE SyncID = {syncId}");
+            ServiceDatabase.Query("UPDATE dbo.RALVEDORHubSync SET Response = @p0 WHERE SyncID = @p1", "pushed 4 rows", syncId);
             var windows = new SQLCommunicator(ServiceDatabase.Server, "RALVEDORPushService");
             var sql = new SQLCommunicator(ServiceDatabase.Server, "RALVEDORPushService", "pushservice", "Push#Service1");
 

@@ -16,7 +16,7 @@ namespace RALVEDORHubPush.Tests
 
         public ServiceDatabase()
         {
-            if (!Query("SELECT name FROM sys.databases", "master").Exists(row => (string)row[0] == "ralvedorpushservice"))
+            if (!QueryIn("master", "SELECT name FROM sys.databases").Exists(row => (string)row[0] == "ralvedorpushservice"))
                 Install(Server);
         }
 
@@ -27,12 +27,16 @@ namespace RALVEDORHubPush.Tests
             installer.Install(new Hashtable());
         }
 
-        public static List<object[]> Query(string sql, string database = "RALVEDORPushService")
+        public static List<object[]> Query(string sql, params object[] values) => QueryIn("RALVEDORPushService", sql, values);
+
+        /// <summary>The rows of sql, run in database with values bound as @p0, @p1, ...</summary>
+        public static List<object[]> QueryIn(string database, string sql, params object[] values)
         {
             var rows = new List<object[]>();
             using (var connection = new SqlConnection(ConnectionString.Replace("RALVEDORPushService", database)))
             using (var command = new SqlCommand(sql, connection))
             {
+                for (int i = 0; i < values.Length; i++) command.Parameters.AddWithValue("@p" + i, values[i]);
                 connection.Open();
                 using (SqlDataReader reader = command.ExecuteReader())
                     while (reader.Read())
@@ -51,8 +55,9 @@ namespace RALVEDORHubPush.Tests
             Query($"CREATE TABLE dbo.[{table}Data] (LocalDateTime DATETIME NOT NULL, Reading FLOAT NOT NULL)");
             Query($"CREATE VIEW dbo.[{table}] AS SELECT d.LocalDateTime, d.Reading FROM dbo.[{table}Data] d " +
                   $"JOIN dbo.RALVEDORHubSync s ON s.ParentTable = N'{table}' WHERE d.LocalDateTime > s.LastRecordDateTime");
-            Query($"INSERT INTO dbo.RALVEDORHubSync (ParentTable, ProjectID, DataTemplateID, FileName) VALUES (N'{table}', N'{projectId}', {dataTemplateId}, N'{table}.csv')");
-            return Convert.ToInt32(Query($"SELECT SyncID FROM dbo.RALVEDORHubSync WHERE ParentTable = N'{table}'")[0][0]);
+            Query("INSERT INTO dbo.RALVEDORHubSync (ParentTable, ProjectID, DataTemplateID, FileName) VALUES (@p0, @p1, @p2, @p3)",
+                  table, projectId, dataTemplateId, table + ".csv");
+            return Convert.ToInt32(Query("SELECT SyncID FROM dbo.RALVEDORHubSync WHERE ParentTable = @p0", table)[0][0]);
         }
     }
 

@@ -14,7 +14,7 @@ Public Module ServiceHosts
     Private Const ConnectionString As String = "Data Source=localhost,14330;Initial Catalog=RALVEDORPushService;User Id=pushservice;Password=Push#Service1;"
 
     Public Sub EnsureDatabase()
-        Dim databases = Query("SELECT name FROM sys.databases", ConnectionString.Replace("RALVEDORPushService", "master"))
+        Dim databases = QueryIn(ConnectionString.Replace("RALVEDORPushService", "master"), "SELECT name FROM sys.databases")
         If Not databases.Any(Function(row) row(0).ToString() = "ralvedorpushservice") Then
             Dim installer As New TorbeRo.DatabaseInstaller With {.Context = New InstallContext()}
             installer.Context.Parameters("servername") = "localhost,14330"
@@ -22,11 +22,20 @@ Public Module ServiceHosts
         End If
     End Sub
 
-    Public Function Query(ByVal sql As String, Optional ByVal connection As String = ConnectionString) As List(Of Object())
+    Public Function Query(ByVal sql As String, ByVal ParamArray values() As Object) As List(Of Object())
+        Return QueryIn(ConnectionString, sql, values)
+    End Function
+
+    ''' <summary>The rows of sql, with values bound as @p0, @p1, ...</summary>
+    Public Function QueryIn(ByVal connection As String, ByVal sql As String, ByVal ParamArray values() As Object) As List(Of Object())
         Dim rows As New List(Of Object())
         Using objSqlConn As New SqlConnection(connection)
             objSqlConn.Open()
-            Using objDataReader = New SqlCommand(sql, objSqlConn).ExecuteReader()
+            Dim objSqlCmd As New SqlCommand(sql, objSqlConn)
+            For i = 0 To values.Length - 1
+                objSqlCmd.Parameters.AddWithValue("@p" & i, values(i))
+            Next
+            Using objDataReader = objSqlCmd.ExecuteReader()
                 While objDataReader.Read()
                     Dim row(objDataReader.FieldCount - 1) As Object
                     objDataReader.GetValues(row)
@@ -43,18 +52,19 @@ Public Module ServiceHosts
         Query("CREATE TABLE dbo.[" & table & "Data] (LocalDateTime DATETIME NOT NULL, Reading FLOAT NOT NULL)")
         Query("CREATE VIEW dbo.[" & table & "] AS SELECT d.LocalDateTime, d.Reading FROM dbo.[" & table & "Data] d " &
               "JOIN dbo.RALVEDORHubSync s ON s.ParentTable = N'" & table & "' WHERE d.LocalDateTime > s.LastRecordDateTime")
-        Query("INSERT INTO dbo.RALVEDORHubSync (ParentTable, ProjectID, DataTemplateID, FileName) VALUES (N'" & table & "', N'" & projectID & "', " & dataTemplateID & ", N'" & table & ".csv')")
+        Query("INSERT INTO dbo.RALVEDORHubSync (ParentTable, ProjectID, DataTemplateID, FileName) VALUES (@p0, @p1, @p2, @p3)",
+              table, projectID, dataTemplateID, table & ".csv")
     End Sub
 
     Public Sub AddRows(ByVal table As String, ByVal ParamArray times() As String)
         For Each time In times
-            Query("INSERT INTO dbo.[" & table & "Data] (LocalDateTime, Reading) VALUES ('" & time & "', 1.5)")
+            Query("INSERT INTO dbo.[" & table & "Data] (LocalDateTime, Reading) VALUES (@p0, 1.5)", time)
         Next
     End Sub
 
     ''' <summary>LastRecordDateTime and Response of the table's sync row.</summary>
     Public Function SyncRow(ByVal table As String) As Object()
-        Return Query("SELECT LastRecordDateTime, Response FROM dbo.RALVEDORHubSync WHERE ParentTable = N'" & table & "'")(0)
+        Return Query("SELECT LastRecordDateTime, Response FROM dbo.RALVEDORHubSync WHERE ParentTable = @p0", table)(0)
     End Function
 
     ''' <summary>The rows of each file the hub kept for the project and template, oldest first.</summary>
