@@ -225,6 +225,11 @@ public class TdsSession
             }
         }
         catch (Exception e) when (e is IOException || e is EndOfStreamException || e is SocketException) { }
+        catch (Exception e)
+        {
+            // A request the stand-in cannot read ends this connection, not the listener.
+            Console.WriteLine(e);
+        }
         finally
         {
             sql?.Dispose();
