@@ -57,6 +57,11 @@ public class TSql : IDisposable
             exists.Parameters.AddWithValue("name", pgName);
             if (pgName != "master" || (long)exists.ExecuteScalar() == 0)
                 new NpgsqlCommand($"CREATE DATABASE \"{pgName.Replace("\"", "\"\"")}\"", admin).ExecuteNonQuery();
+            // sys.databases answers the name as it was created, kept as the database's comment.
+            using var comment = new NpgsqlCommand("SELECT format('COMMENT ON DATABASE %I IS %L', @pgName, @name)", admin);
+            comment.Parameters.AddWithValue("pgName", pgName);
+            comment.Parameters.AddWithValue("name", database);
+            new NpgsqlCommand((string)comment.ExecuteScalar(), admin).ExecuteNonQuery();
         }
         using var connection = new NpgsqlConnection(Connection(server, database));
         connection.Open();
@@ -64,7 +69,7 @@ public class TSql : IDisposable
             CREATE SCHEMA IF NOT EXISTS dbo;
             CREATE SCHEMA IF NOT EXISTS sys;
             CREATE OR REPLACE VIEW sys.databases AS
-                SELECT datname::text AS name FROM pg_database WHERE NOT datistemplate AND datname <> 'postgres';
+                SELECT coalesce(shobj_description(oid, 'pg_database'), datname)::text AS name FROM pg_database WHERE NOT datistemplate AND datname <> 'postgres';
             CREATE TABLE IF NOT EXISTS sys.tds_procedures (name text PRIMARY KEY, params text NOT NULL, body text NOT NULL);
             CREATE OR REPLACE FUNCTION public.quotename(text) RETURNS text LANGUAGE sql IMMUTABLE
                 AS $$ SELECT '[' || replace($1, ']', ']]') || ']' $$;

@@ -106,7 +106,7 @@ namespace RALVEDORHubPush.Tests
 
             Assert.True(windows.TestConnection());
             Assert.True(sql.TestConnection());
-            Assert.Contains(sql.ListSQLDatabases().Rows.Cast<DataRow>(), row => (string)row[0] == "ralvedorpushservice");
+            Assert.Contains(sql.ListSQLDatabases().Rows.Cast<DataRow>(), row => (string)row[0] == "RALVEDORPushService");
             Assert.Equal("ClientCheck", sql.ListDataSets()[syncId.ToString()]);
             Assert.Contains("client-project", sql.ListProjectIDs().Cast<string>());
             Assert.Equal("pushed 4 rows", sql.GetPushResults(syncId));

@@ -16,7 +16,7 @@ namespace RALVEDORHubPush.Tests
 
         public ServiceDatabase()
         {
-            if (!QueryIn("master", "SELECT name FROM sys.databases").Exists(row => (string)row[0] == "ralvedorpushservice"))
+            if (!QueryIn("master", "SELECT name FROM sys.databases").Exists(row => (string)row[0] == "RALVEDORPushService"))
                 Install(Server);
         }
 

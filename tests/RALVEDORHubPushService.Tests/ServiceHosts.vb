@@ -15,7 +15,7 @@ Public Module ServiceHosts
 
     Public Sub EnsureDatabase()
         Dim databases = QueryIn(ConnectionString.Replace("RALVEDORPushService", "master"), "SELECT name FROM sys.databases")
-        If Not databases.Any(Function(row) row(0).ToString() = "ralvedorpushservice") Then
+        If Not databases.Any(Function(row) row(0).ToString() = "RALVEDORPushService") Then
             Dim installer As New TorbeRo.DatabaseInstaller With {.Context = New InstallContext()}
             installer.Context.Parameters("servername") = "localhost,14330"
             installer.Install(New Hashtable())
