@@ -59,12 +59,14 @@ namespace RALVEDORHubPushServiceClient
         }
 
         /// <summary>
-        /// The settings are read as stored XML, so escaped characters such as &lt; are shown plain.
+        /// The settings are read as stored XML, so escaped characters such as &lt; are shown plain,
+        /// and a value that is only whitespace (an empty one as Mono writes it) is shown empty.
         /// </summary>
         private static string Setting(Dictionary<string, string> settings, string key)
         {
             string value;
-            return settings.TryGetValue(key, out value) ? WebUtility.HtmlDecode(value) : "";
+            value = settings.TryGetValue(key, out value) ? WebUtility.HtmlDecode(value) : "";
+            return string.IsNullOrWhiteSpace(value) ? "" : value;
         }
 
         private SQLCommunicator Communicator()

@@ -69,6 +69,8 @@ namespace RALVEDORHubPush.Tests
             cfg.UnProtectSection(config, "applicationSettings");
             Assert.DoesNotContain("EncryptedData", File.ReadAllText(config));
             Assert.Contains("<value>admin@localhost</value>", File.ReadAllText(config));
+            using (var form = new Form1())
+                Assert.Equal("", Text(form, "txtMailUserName"));
         }
 
         [Fact]
@@ -91,9 +93,17 @@ namespace RALVEDORHubPush.Tests
                     Assert.Equal("service.localhost", Text(form, "txtMailServer"));
                     form.LoadTemplate(template);
                     Assert.Equal("template.localhost", Text(form, "txtMailServer"));
+                    Assert.Equal("", Text(form, "txtMailUserName"));
                 }
             }
             Assert.Contains("EncryptedData", File.ReadAllText(encrypted));
+            using (var form = new Form1())
+            {
+                form.LoadTemplate(plain);
+                form.Show();
+                ((Button)form.Controls.Find("btnSave", true)[0]).PerformClick();
+            }
+            Assert.Equal("", cfg.ReadNotificationSettings()["MailUserName"]);
         }
 
         [Fact]
