@@ -3,7 +3,6 @@ using System.Collections;
 using System.Collections.Generic;
 using System.Data;
 using System.Net;
-using System.Security;
 using System.Windows.Forms;
 
 namespace RALVEDORHubPushServiceClient
@@ -91,10 +90,7 @@ namespace RALVEDORHubPushServiceClient
                 { "MailAuthenticate", chkMailAuthenticate.Checked.ToString() }, { "MailUserName", txtMailUserName.Text },
                 { "MailPassword", txtMailPassword.Text }
             };
-            var escaped = new Dictionary<string, string>();
-            foreach (KeyValuePair<string, string> setting in settings)
-                escaped.Add(setting.Key, SecurityElement.Escape(setting.Value));
-            cfg.SaveSectionSettings(escaped);
+            cfg.SaveSectionSettings(settings);
         }
 
         private void btnTestConnection_Click(object sender, EventArgs e)

@@ -51,10 +51,9 @@ namespace RALVEDORHubPushServiceClient
                     // ImagePath is often quoted when it contains spaces. The quotes are stripped
                     // so the result is a plain file path.
                     FilePath = FilePath.Replace("\"", "");
-                    // This replaces every ".exe" in the path, including any that appear in a
-                    // folder name. It also carries along any command-line arguments that follow
-                    // the exe name in ImagePath.
-                    FilePath = FilePath.Replace(".exe", ".exe.config");
+                    // The config file sits beside the exe: the path is cut after its last ".exe",
+                    // in any case, which drops any command-line arguments that follow it.
+                    FilePath = FilePath.Substring(0, FilePath.LastIndexOf(".exe", StringComparison.OrdinalIgnoreCase) + 4) + ".config";
 
                     // The path is only held in memory. Settings.Default.Save is never called here,
                     // so nothing is persisted.
@@ -233,8 +232,8 @@ namespace RALVEDORHubPushServiceClient
                 // collection as modified, so Save writes the new value.
                 section.Settings.Remove(setting);
                 
-                //Change the value
-                setting.Value.ValueXml.InnerXml = settingValue;
+                //Change the value, stored as text so characters such as & and < are escaped
+                setting.Value.ValueXml.InnerText = settingValue;
 
                 //Add It Again
                 section.Settings.Add(setting);
@@ -281,8 +280,8 @@ namespace RALVEDORHubPushServiceClient
                     dynamic setting = section.Settings.Get(mySetting.Key.ToString());
                     section.Settings.Remove(setting);
                 
-                    //Change the value
-                    setting.Value.ValueXml.InnerXml = mySetting.Value.ToString();
+                    //Change the value, stored as text
+                    setting.Value.ValueXml.InnerText = mySetting.Value.ToString();
 
                     //Add It Again
                     section.Settings.Add(setting);
@@ -310,6 +309,9 @@ namespace RALVEDORHubPushServiceClient
         {
             try
             {
+                // The source's state is recorded first, so it is encrypted again after the copy.
+                bool wasProtected = IsProtected(sourceConfigPath, "applicationSettings");
+
                 //Unencrypt the config file if it is encrypted
                 UnProtectSection(sourceConfigPath, "applicationSettings");
 
@@ -329,6 +331,9 @@ namespace RALVEDORHubPushServiceClient
                 {
                     sw.Write(srtConfig);
                 }
+
+                //Protect the source config if it was encrypted
+                if (wasProtected) { ProtectSection(sourceConfigPath, "applicationSettings"); }
 
                 //If encrypted requested then encrypt it.
                 if (encrypted)

@@ -44,6 +44,7 @@ namespace RALVEDORHubPush.Tests
                 Assert.Equal("12525", Text(form, "txtMailPort"));
                 form.Show();
                 form.Controls.Find("txtMaxRecords", true)[0].Text = "9";
+                form.Controls.Find("txtMailPassword", true)[0].Text = "mail&<pass>";
                 ((Button)form.Controls.Find("btnSave", true)[0]).PerformClick();
             }
 
@@ -52,8 +53,14 @@ namespace RALVEDORHubPush.Tests
             var cfg = new ServiceConfigurationManager();
             Assert.Equal("9", cfg.ReadDatabaseSettings()["ServiceMaxRecords"]);
             Assert.Equal("http://localhost:18080/api/v1/projects/&lt;projectID&gt;/", cfg.ReadHubAPISettings()["RALVEDORHubURL"]);
+            cfg.SaveApplicationSetting("MailUserName", "mail&user", config);
+            Assert.Contains("EncryptedData", File.ReadAllText(config));
             using (var form = new Form1())
+            {
                 Assert.Equal("9", Text(form, "txtMaxRecords"));
+                Assert.Equal("mail&<pass>", Text(form, "txtMailPassword"));
+                Assert.Equal("mail&user", Text(form, "txtMailUserName"));
+            }
         }
 
         [Fact]
@@ -85,6 +92,7 @@ namespace RALVEDORHubPush.Tests
 
             Assert.Contains("<value>template.localhost</value>", File.ReadAllText(plain));
             Assert.Contains("EncryptedData", File.ReadAllText(encrypted));
+            Assert.Contains("EncryptedData", File.ReadAllText(config));
             cfg.SaveSectionSettings(new Dictionary<string, string> { { "MailServer", "service.localhost" } });
             foreach (string template in new[] { plain, encrypted })
             {
