@@ -136,13 +136,13 @@ Public Class DataCollector
                                 LastRecordDateTime = objDataReader(0)
                             End If
                             ' The last field gets no trailing comma. Values are written in their
-                            ' default string form.
-                            PushRecords.Append(objDataReader(intRecordCounter))
+                            ' default string form, quoted when they hold a comma, quote or line break.
+                            PushRecords.Append(CsvField(objDataReader(intRecordCounter).ToString))
                         Else
                             If intRecordCounter = 0 AndAlso (CDate(objDataReader(0).ToString) > LastRecordDateTime) Then
                                 LastRecordDateTime = objDataReader(0)
                             End If
-                            PushRecords.Append(objDataReader(intRecordCounter) & ",")
+                            PushRecords.Append(CsvField(objDataReader(intRecordCounter) & "") & ",")
                         End If
                     Next
                     TotalRows += 1
@@ -160,6 +160,15 @@ Public Class DataCollector
         _PushRecords = PushRecords.ToString
 
     End Sub
+
+    ''' <summary>
+    ''' A CSV field as it is, or in double quotes with its quotes doubled when it holds a comma, a
+    ''' quote or a line break.
+    ''' </summary>
+    Private Shared Function CsvField(ByVal Value As String) As String
+        If Value.IndexOfAny({","c, """"c, ControlChars.Cr, ControlChars.Lf}) < 0 Then Return Value
+        Return """" & Value.Replace("""", """""") & """"
+    End Function
 
     ''' <summary>
     ''' Loads the sync row for the table. If several rows come back, the last one wins. If none do,

@@ -338,12 +338,8 @@ Public Class DataWriter
         ' The match is case-sensitive, so any response without lowercase "success" counts as a
         ' failure. Response must not be Nothing, because this check runs outside any Try.
         If Response.Contains("success") = False Then
-            'error handling routine when sync fails
-            GetServiceLastRecordDateTime()
-            ' The Date-to-String conversion here uses the current culture's format.
-            LastRecordDateTime = ServiceLastRecordDateTime
-
-            'sending mail on a sync failure
+            'sending mail on a sync failure, first, as reading the stored position below throws to
+            'the caller when the database cannot be reached
             Try
                 ' SendServiceMail logs its own send errors. This Catch covers the rest, so the
                 ' metadata update below still runs after a mail problem.
@@ -354,6 +350,11 @@ Public Class DataWriter
             Catch ex As Exception
                 EventLog.WriteEntry("RALVEDOR Hub Push Service", "Error sending mail from the DataWriter class after push failure for file " + TableName + "." + Environment.NewLine + ex.Message.ToString, EventLogEntryType.Error)
             End Try
+
+            'error handling routine when sync fails
+            GetServiceLastRecordDateTime()
+            ' The Date-to-String conversion here uses the current culture's format.
+            LastRecordDateTime = ServiceLastRecordDateTime
         End If
 
         'write response and update last record date times
@@ -374,7 +375,7 @@ Public Class DataWriter
                     sqlParamLastRecordDateTime.Value = LastRecordDateTime.ToString
                     ' The response is stored as text of up to 4000 characters.
                     Dim sqlParamResponse As New SqlClient.SqlParameter("@Response", SqlDbType.NVarChar, 4000)
-                    sqlParamResponse.Value = Response.Replace("'", "''")
+                    sqlParamResponse.Value = Response
                     Dim sqlParamRecordsAffected As New SqlClient.SqlParameter("@RecordsAffected", SqlDbType.Int)
                     sqlParamRecordsAffected.Direction = ParameterDirection.Output
                     objSqlcommand.Parameters.Add(sqlParamSyncID)

@@ -14,31 +14,30 @@ Public Class NotifyMail
             ' When mail is disabled nothing is sent and nothing is logged.
             If My.Settings.MailEnabled Then
 
-                Dim smtpClient As SmtpClient
                 Dim nCred As NetworkCredential
-                Dim mailMessage As MailMessage
 
-                smtpClient = New SmtpClient(My.Settings.MailServer)
-                smtpClient.Port = My.Settings.MailPort
-                smtpClient.EnableSsl = My.Settings.MailSSL
+                ' The client and the message are disposed when sent, and when sending fails.
+                Using smtpClient As New SmtpClient(My.Settings.MailServer)
+                    smtpClient.Port = My.Settings.MailPort
+                    smtpClient.EnableSsl = My.Settings.MailSSL
 
-                If My.Settings.MailAuthenticate Then
+                    If My.Settings.MailAuthenticate Then
 
-                    nCred = New NetworkCredential(My.Settings.MailUserName, My.Settings.MailPassword)
-                    smtpClient.Credentials = nCred
+                        nCred = New NetworkCredential(My.Settings.MailUserName, My.Settings.MailPassword)
+                        smtpClient.Credentials = nCred
 
-                End If
+                    End If
 
-                ' MailRecipients may hold several addresses separated by commas.
-                mailMessage = New MailMessage(My.Settings.ServiceEmail, My.Settings.MailRecipients)
+                    ' MailRecipients may hold several addresses separated by semicolons or commas.
+                    Using mailMessage As New MailMessage(My.Settings.ServiceEmail, My.Settings.MailRecipients.Replace(";", ","))
 
-                mailMessage.Subject = strSubject
-                mailMessage.Body = strMessage
+                        mailMessage.Subject = strSubject
+                        mailMessage.Body = strMessage
 
-                smtpClient.Send(mailMessage)
+                        smtpClient.Send(mailMessage)
 
-                smtpClient = Nothing
-                mailMessage = Nothing
+                    End Using
+                End Using
 
             End If
 

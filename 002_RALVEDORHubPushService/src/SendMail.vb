@@ -166,27 +166,28 @@ Public Class SendMail
     Public Sub SendServiceMail(ByVal strSubject As String, ByVal strMessage As String) Implements ISendMail.SendServiceMail
         Try
             If MailEnabled Then
-                Dim m_mailclient As New SmtpClient(_MailServer)
-                Dim m_auth As NetworkCredential
-                ' A port setting that is not a whole number makes CInt throw, and the Catch below
-                ' handles it.
-                m_mailclient.Port = CInt(_MailPort)
-                m_mailclient.EnableSsl = _MailSSL
-                ' Without MailAuthenticate, no credentials are attached.
-                If MailAuthenticate Then
-                    m_auth = New NetworkCredential(_MailUserName, _MailPassword)
-                    m_mailclient.Credentials = m_auth
-                End If
+                ' The client and the message are disposed when sent, and when sending fails.
+                Using m_mailclient As New SmtpClient(_MailServer)
+                    Dim m_auth As NetworkCredential
+                    ' A port setting that is not a whole number makes CInt throw, and the Catch below
+                    ' handles it.
+                    m_mailclient.Port = CInt(_MailPort)
+                    m_mailclient.EnableSsl = _MailSSL
+                    ' Without MailAuthenticate, no credentials are attached.
+                    If MailAuthenticate Then
+                        m_auth = New NetworkCredential(_MailUserName, _MailPassword)
+                        m_mailclient.Credentials = m_auth
+                    End If
 
-                ' An empty sender or recipient string makes the MailMessage constructor throw,
-                ' which is also logged below.
-                Dim msg As New MailMessage(_ServiceEmail, _MailRecipients)
-                msg.Subject = strSubject
-                msg.Body = strMessage
-                m_mailclient.Send(msg)
-
-                m_mailclient = Nothing
-                msg = Nothing
+                    ' An empty sender or recipient string makes the MailMessage constructor throw,
+                    ' which is also logged below. Recipients are separated by semicolons, as the
+                    ' MailRecipients property says, or by commas.
+                    Using msg As New MailMessage(_ServiceEmail, _MailRecipients.Replace(";", ","))
+                        msg.Subject = strSubject
+                        msg.Body = strMessage
+                        m_mailclient.Send(msg)
+                    End Using
+                End Using
             End If
         Catch ex As Exception
             EventLog.WriteEntry("RALVEDOR Hub Push Service", "Error sending mail: " + Environment.NewLine + ex.Message.ToString + Environment.NewLine + "Check your mail settings via the service management client interface.", EventLogEntryType.Error)

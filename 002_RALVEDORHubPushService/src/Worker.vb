@@ -23,7 +23,8 @@ Public Class Worker
                 Monitor.Pulse(myLock)
             End SyncLock
 
-            If Not m_thMain Is Nothing Then
+            ' The loop itself calls this from its Catch, and a thread cannot wait for itself.
+            If Not m_thMain Is Nothing AndAlso m_thMain IsNot Thread.CurrentThread Then
                 ' Gives the loop up to 300000 ms (five minutes) to finish running uploads before
                 ' it is aborted.
                 If Not m_thMain.Join(300000) Then
@@ -85,16 +86,19 @@ Public Class Worker
                 End If
 
                 ' Waits up to DataCheckInterval ms or until StopWork pulses, then blocks until
-                ' every job has set its event, so passes never overlap. WaitAll accepts at most 64
-                ' handles, so a larger batch throws and ends the loop through the Catch.
+                ' every job has set its event, so passes never overlap.
                 SyncLock myLock
                     'wait on this event with a timeout.  We can get out earlier, if we call Monitor.Pulse(myLock).
                     Monitor.Wait(myLock, My.Settings.DataCheckInterval)
                 End SyncLock
 
                 ''check our list of threads at the default interval
-                ''ensure that all threads have completed before sleeping.  Returns true when all threads have completed.
-                WaitHandle.WaitAll(resetEvents)
+                ''ensure that all threads have completed before sleeping.  Each event is waited on in turn,
+                ''as WaitAll takes at most 64 handles, and closed once its job has set it.
+                For Each objResetEvent As ManualResetEvent In resetEvents
+                    objResetEvent.WaitOne()
+                    objResetEvent.Close()
+                Next
             Loop
         Catch ex As Exception
             EventLog.WriteEntry("RALVEDOR Hub Push Service", "Error in Worker class." + Environment.NewLine + ex.Message.ToString + Environment.NewLine + If(ex.InnerException IsNot Nothing, ex.InnerException.ToString, ""), EventLogEntryType.Error)

@@ -1,3 +1,4 @@
+Imports System.Data.SqlClient
 Imports System.Threading
 Imports Xunit
 
@@ -12,13 +13,21 @@ Public Class PushServiceTests
     Public Sub Worker_mails_its_start_pushes_new_rows_to_the_hub_and_stops()
         Register("WorkerStation", "worker-project", 11)
         AddRows("WorkerStation", "2026-02-01 08:00:00", "2026-02-01 08:01:00")
+        ' With 64 more tables the first pass holds more push jobs than one wait can take handles.
+        For station = 1 To 64
+            Register("WorkerStation" & station, "worker-project", 100 + station)
+            AddRows("WorkerStation" & station, "2026-02-01 08:00:00")
+        Next
         Dim startMails = MailCount("RALVEDOR Hub Push Service Started")
         Dim objWorker As New Worker
         Dim thWorker As New Thread(AddressOf objWorker.DoWork)
         thWorker.Start()
 
-        Assert.True(WaitFor(Function() HubFiles("worker-project", 11).Count = 1))
-        Assert.True(WaitFor(Function() SyncRow("WorkerStation")(0) = #2/1/2026 8:01:00 AM#))
+        Assert.True(WaitFor(Function() HubFiles("worker-project", 11).Count = 1, 120))
+        Assert.True(WaitFor(Function() SyncRow("WorkerStation")(0) = #2/1/2026 8:01:00 AM#, 120))
+        AddRows("WorkerStation", "2026-02-01 08:02:00")
+        ' A later pass sends it once the first has ended; Mono's pool takes its 65 jobs slowly.
+        Assert.True(WaitFor(Function() SyncRow("WorkerStation")(0) = #2/1/2026 8:02:00 AM#, 120))
         objWorker.StopWork()
 
         Assert.False(thWorker.IsAlive)
@@ -59,6 +68,41 @@ Public Class PushServiceTests
         Assert.Contains("data_template_id", SyncRow("RefusedStation")(1).ToString())
         Assert.Empty(HubFiles("refused-project", 0))
         Assert.True(WaitFor(Function() MailCount("RALVEDOR Hub Push Service - Upload Failure") = failureMails + 1))
+
+        ' The failure is mailed even when the stored position cannot be read.
+        Dim server = Global.RALVEDORHubPushService.My.MySettings.Default.ServiceSQLServer
+        Global.RALVEDORHubPushService.My.MySettings.Default("ServiceSQLServer") = "localhost,1"
+        Try
+            Assert.ThrowsAny(Of SqlException)(Sub() Call New DataWriter(1).UpdateSyncMetadata("RefusedStation", CStr(#6/1/2026#), "{""error"":""refused""}"))
+        Finally
+            Global.RALVEDORHubPushService.My.MySettings.Default("ServiceSQLServer") = server
+        End Try
+        Assert.True(WaitFor(Function() MailCount("RALVEDOR Hub Push Service - Upload Failure") = failureMails + 2))
+    End Sub
+
+    <Fact>
+    Public Sub A_text_value_with_a_comma_quote_or_line_break_stays_one_csv_field()
+        EnsureDatabase()
+        Query("CREATE TABLE dbo.CsvNotes (LocalDateTime DATETIME NOT NULL, Place NVARCHAR(50) NOT NULL, Note NVARCHAR(50) NOT NULL)")
+        Query("INSERT INTO dbo.CsvNotes (LocalDateTime, Place, Note) VALUES (@p0, @p1, @p2)", #7/1/2026 12:00:00 PM#, "Oslo, Norway", "said ""gusty""" & vbLf & "then rain")
+        Dim objDataCollector As New DataCollector
+
+        objDataCollector.SetPushRecords("CsvNotes")
+
+        Assert.Equal(CStr(#7/1/2026 12:00:00 PM#) & ",""Oslo, Norway"",""said """"gusty""""" & vbLf & "then rain""" & Environment.NewLine, objDataCollector.PushRecords)
+    End Sub
+
+    <Fact>
+    Public Sub A_service_mail_reaches_recipients_separated_by_semicolons()
+        Dim recipients = Global.RALVEDORHubPushService.My.MySettings.Default.MailRecipients
+        Global.RALVEDORHubPushService.My.MySettings.Default("MailRecipients") = "admin@localhost;ops@localhost"
+        Try
+            Call New SendMail().SendServiceMail("Mail to two recipients", "Sent to both.")
+        Finally
+            Global.RALVEDORHubPushService.My.MySettings.Default("MailRecipients") = recipients
+        End Try
+
+        Assert.True(WaitFor(Function() MailCount("Mail to two recipients") = 1))
     End Sub
 
     <Fact>

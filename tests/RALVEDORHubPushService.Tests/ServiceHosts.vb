@@ -84,9 +84,9 @@ Public Module ServiceHosts
         Return String.Join(Environment.NewLine, Directory.GetFiles(folder, "*.log", SearchOption.AllDirectories).Select(Function(f) File.ReadAllText(f)))
     End Function
 
-    ''' <summary>Waits up to 20 seconds, as the mail server and the pushes answer on their own time.</summary>
-    Public Function WaitFor(ByVal condition As Func(Of Boolean)) As Boolean
-        For attempt = 1 To 100
+    ''' <summary>Waits up to 20 seconds, or as many as given, as the mail server and the pushes answer on their own time.</summary>
+    Public Function WaitFor(ByVal condition As Func(Of Boolean), Optional ByVal seconds As Integer = 20) As Boolean
+        For attempt = 1 To seconds * 5
             If condition() Then Return True
             Thread.Sleep(200)
         Next
