@@ -44,9 +44,11 @@ namespace TorbeRo
                 Assembly myAssembly = Assembly.GetExecutingAssembly();
                 // The resource is looked up as assembly name plus file name, so "sql.txt" in
                 // assembly "DBInstaller" becomes "DBInstaller.sql.txt".
-                Stream str = myAssembly.GetManifestResourceStream(myAssembly.GetName().Name + "." + Name);
-                StreamReader sr = new StreamReader(str);
-                return sr.ReadToEnd();
+                using (Stream str = myAssembly.GetManifestResourceStream(myAssembly.GetName().Name + "." + Name))
+                using (StreamReader sr = new StreamReader(str))
+                {
+                    return sr.ReadToEnd();
+                }
             }
             catch (System.Exception e)
             {
