@@ -70,13 +70,8 @@ Public Class PushServiceTests
         Assert.True(WaitFor(Function() MailCount("RALVEDOR Hub Push Service - Upload Failure") = failureMails + 1))
 
         ' The failure is mailed even when the stored position cannot be read.
-        Dim server = Global.RALVEDORHubPushService.My.MySettings.Default.ServiceSQLServer
-        Global.RALVEDORHubPushService.My.MySettings.Default("ServiceSQLServer") = "localhost,1"
-        Try
-            Assert.ThrowsAny(Of SqlException)(Sub() Call New DataWriter(1).UpdateSyncMetadata("RefusedStation", CStr(#6/1/2026#), "{""error"":""refused""}"))
-        Finally
-            Global.RALVEDORHubPushService.My.MySettings.Default("ServiceSQLServer") = server
-        End Try
+        WithSetting("ServiceSQLServer", "localhost,1",
+                    Sub() Assert.ThrowsAny(Of SqlException)(Sub() Call New DataWriter(1).UpdateSyncMetadata("RefusedStation", CStr(#6/1/2026#), "{""error"":""refused""}")))
         Assert.True(WaitFor(Function() MailCount("RALVEDOR Hub Push Service - Upload Failure") = failureMails + 2))
     End Sub
 
@@ -94,13 +89,8 @@ Public Class PushServiceTests
 
     <Fact>
     Public Sub A_service_mail_reaches_recipients_separated_by_semicolons()
-        Dim recipients = Global.RALVEDORHubPushService.My.MySettings.Default.MailRecipients
-        Global.RALVEDORHubPushService.My.MySettings.Default("MailRecipients") = "admin@localhost;ops@localhost"
-        Try
-            Call New SendMail().SendServiceMail("Mail to two recipients", "Sent to both.")
-        Finally
-            Global.RALVEDORHubPushService.My.MySettings.Default("MailRecipients") = recipients
-        End Try
+        WithSetting("MailRecipients", "admin@localhost;ops@localhost",
+                    Sub() Call New SendMail().SendServiceMail("Mail to two recipients", "Sent to both."))
 
         Assert.True(WaitFor(Function() MailCount("Mail to two recipients") = 1))
     End Sub
@@ -110,13 +100,7 @@ Public Class PushServiceTests
         Register("KeyStation", "key-project", 13)
         AddRows("KeyStation", "2026-05-01 11:00:00")
         Dim errorMails = MailCount("RALVEDOR Hub Push Service")
-        Dim apiKey = Global.RALVEDORHubPushService.My.MySettings.Default.APIKey
-        Global.RALVEDORHubPushService.My.MySettings.Default("APIKey") = "wrong-key"
-        Try
-            Call New cURLPush("KeyStation").Curl2Hub()
-        Finally
-            Global.RALVEDORHubPushService.My.MySettings.Default("APIKey") = apiKey
-        End Try
+        WithSetting("APIKey", "wrong-key", Sub() Call New cURLPush("KeyStation").Curl2Hub())
 
         Assert.Equal(#1/1/1900#, SyncRow("KeyStation")(0))
         Assert.Empty(HubFiles("key-project", 13))

@@ -74,6 +74,18 @@ Public Module ServiceHosts
         Return Directory.GetFiles(folder).OrderBy(Function(f) f).Select(Function(f) File.ReadAllLines(f).Where(Function(l) l <> "").ToArray()).ToList()
     End Function
 
+    ''' <summary>Runs action with the service setting name set to value, and sets the setting back after.</summary>
+    Public Sub WithSetting(ByVal name As String, ByVal value As Object, ByVal action As Action)
+        Dim settings = Global.RALVEDORHubPushService.My.MySettings.Default
+        Dim old = settings(name)
+        settings(name) = value
+        Try
+            action()
+        Finally
+            settings(name) = old
+        End Try
+    End Sub
+
     Public Function MailCount(ByVal subject As String) As Integer
         Dim lines = File.ReadAllLines(Path.Combine(RunFolder, "smtp.log"))
         Return lines.Count(Function(l) l = "Subject: " & subject)
