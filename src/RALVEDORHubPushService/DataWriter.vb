@@ -180,23 +180,9 @@ Public Class DataWriter
             ' branch as the IsNullOrEmpty test in SetConnectionString. The string returned here
             ' always carries the masked password.
             If Not _ServiceUserName = "" And Not _ServicePassword = "" Then
-                Dim strSession As String() = New String(6) {}
-                strSession(0) = "Data Source="
-                strSession(1) = _ServiceSQLServer
-                strSession(2) = ";Initial Catalog="
-                strSession(3) = _ServiceDatabase
-                strSession(4) = ";User Id="
-                strSession(5) = _ServiceUserName
-                strSession(6) = ";Password=********;"
-                Return String.Concat(strSession)
+                Return "Data Source=" & _ServiceSQLServer & ";Initial Catalog=" & _ServiceDatabase & ";User Id=" & _ServiceUserName & ";Password=********;"
             Else
-                Dim strSession As String() = New String(4) {}
-                strSession(0) = "Data Source="
-                strSession(1) = _ServiceSQLServer
-                strSession(2) = ";Initial Catalog="
-                strSession(3) = _ServiceDatabase
-                strSession(4) = ";Integrated Security=SSPI;"
-                Return String.Concat(strSession)
+                Return "Data Source=" & _ServiceSQLServer & ";Initial Catalog=" & _ServiceDatabase & ";Integrated Security=SSPI;"
             End If
 
         End Get
@@ -408,7 +394,6 @@ Public Class DataWriter
     ''' row the previous value stays, and with several rows the last one read wins.
     ''' </summary>
     Private Sub GetServiceLastRecordDateTime()
-        Dim arylstServiceTimeRows As New ArrayList
         Using sqlServerconnection As New SqlClient.SqlConnection(_ServiceConnectionString)
 
             sqlServerconnection.Open()

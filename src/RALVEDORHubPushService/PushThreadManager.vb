@@ -35,7 +35,7 @@ Public Class PushThreadManager
             objSendMail.SendServiceMail("RALVEDOR Hub Push Service - Error", "Error in PushThreadManager class - DoWork method." + Environment.NewLine + ex.Message.ToString)
 
         Finally
-            ' Set in Finally so that Worker's WaitAll returns even when the push throws.
+            ' Set in Finally so that Worker's wait on this event returns even when the push throws.
             CType(arylstDoWorkArgs(1), ManualResetEvent).Set()
 
         End Try

@@ -77,15 +77,15 @@ Public Class cURLPush
         RequestStream.Write(PostValueBytes, 0, PostValueBytes.Length)
 
         Dim buffer As Byte() = New Byte(4095) {}
-        Dim int As Integer = 0
+        Dim bytesRead As Integer = 0
 
         ' The CSV is encoded with the system ANSI code page, while the part headers are UTF-8.
         Dim ms As New System.IO.MemoryStream(System.Text.Encoding.Default.GetBytes(objDataCollector.PushRecords.ToString))
         ms.Seek(0, IO.SeekOrigin.Begin)
 
         ' Stream to buffer
-        While InlineAssignHelper(int, ms.Read(buffer, 0, buffer.Length)) <> 0
-            RequestStream.Write(buffer, 0, int)
+        While InlineAssignHelper(bytesRead, ms.Read(buffer, 0, buffer.Length)) <> 0
+            RequestStream.Write(buffer, 0, bytesRead)
         End While
 
         ms.Close()
