@@ -43,7 +43,7 @@ namespace TorbeRo
             {
                 Assembly myAssembly = Assembly.GetExecutingAssembly();
                 // The resource is looked up as assembly name plus file name, so "sql.txt" in
-                // assembly "DBInstaller" becomes "DBInstaller.sql.txt".
+                // assembly "TorbeRo" becomes "TorbeRo.sql.txt".
                 using (Stream str = myAssembly.GetManifestResourceStream(myAssembly.GetName().Name + "." + Name))
                 using (StreamReader sr = new StreamReader(str))
                 {
