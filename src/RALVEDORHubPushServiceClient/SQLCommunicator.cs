@@ -73,8 +73,7 @@ namespace RALVEDORHubPushServiceClient
         public SQLCommunicator()
         {
             var cfg = new ServiceConfigurationManager();
-            var dbSettings = new Dictionary<string, string>();
-            dbSettings = cfg.ReadDatabaseSettings();
+            var dbSettings = cfg.ReadDatabaseSettings();
             // Each lookup throws KeyNotFoundException if the settings dictionary lacks the key, so
             // every key read here must be present.
             _ServiceSQLServer = dbSettings["ServiceSQLServer"];
@@ -89,19 +88,17 @@ namespace RALVEDORHubPushServiceClient
             SetSqlConnectionString();
         }
 
-        public SQLCommunicator(string _ServiceSQLServer, string ServiceDatabase)
+        public SQLCommunicator(string ServiceSQLServer, string ServiceDatabase)
 		{
-            // The parameter has the same name as the field, so "this." is what stores it in the
-            // field; without it the assignment would only change the parameter.
-            this._ServiceSQLServer = _ServiceSQLServer;
+            this._ServiceSQLServer = ServiceSQLServer;
             this._ServiceDatabase = ServiceDatabase;
             this._ServiceAuthentication = "Windows";
             SetSqlConnectionString();
         }
 
-        public SQLCommunicator(string _ServiceSQLServer, string ServiceDatabase, string ServiceUserName, string ServicePassword)
+        public SQLCommunicator(string ServiceSQLServer, string ServiceDatabase, string ServiceUserName, string ServicePassword)
         {
-            this._ServiceSQLServer = _ServiceSQLServer;
+            this._ServiceSQLServer = ServiceSQLServer;
             this._ServiceDatabase = ServiceDatabase;
             this._ServiceAuthentication = "SQL";
             this._ServiceUserName = ServiceUserName;
@@ -278,7 +275,6 @@ namespace RALVEDORHubPushServiceClient
                 RegistryKey key = Registry.LocalMachine.OpenSubKey(@"SYSTEM\CurrentControlSet\Services");
                 if (key != null)
                 {
-                    regVal = "";
                     // A missing service key makes OpenSubKey return null and a missing ImagePath
                     // makes GetValue return null, so either throws and lands in the catch.
                     regVal = key.OpenSubKey(@"RALVEDOR Hub Push Service").GetValue("ImagePath").ToString();

@@ -46,7 +46,6 @@ namespace RALVEDORHubPushServiceClient
                 RegistryKey RegKey = baseRegistryKey.OpenSubKey(@"SYSTEM\CurrentControlSet\Services");
                 if (RegKey != null)
                 {
-                    FilePath = "";
                     FilePath = RegKey.OpenSubKey(@"RALVEDOR Hub Push Service").GetValue("ImagePath").ToString();
                     // ImagePath is often quoted when it contains spaces. The quotes are stripped
                     // so the result is a plain file path.
@@ -78,7 +77,7 @@ namespace RALVEDORHubPushServiceClient
         {
             // On any failure this returns "" after showing the error, so an empty result cannot be
             // told apart from a setting that really is empty.
-            string srtReturn = "";
+            string strReturn = "";
             try
             {
                 ExeConfigurationFileMap configFile = new ExeConfigurationFileMap();
@@ -91,14 +90,14 @@ namespace RALVEDORHubPushServiceClient
 
                 // InnerXml of the value element is returned as it is stored. XML-escaped
                 // characters such as &amp; come back escaped.
-                srtReturn = svcsection.Settings.Get(settingName).Value.ValueXml.InnerXml.ToString();
+                strReturn = svcsection.Settings.Get(settingName).Value.ValueXml.InnerXml.ToString();
 
             }
             catch (Exception exc)
             {
                 MessageBox.Show(exc.Message.ToString(), "Error loading configuration", MessageBoxButtons.OK, MessageBoxIcon.Error);
             }
-            return srtReturn;
+            return strReturn;
         }
 
         /// <summary>
@@ -318,18 +317,18 @@ namespace RALVEDORHubPushServiceClient
                 // The file is copied as text. This only works because the section was decrypted
                 // above. An encrypted section could only be decrypted on the machine that
                 // encrypted it under the DPAPI provider.
-                string srtConfig = "";
+                string strConfig = "";
 
                 //read the file
                 using (StreamReader sr = new StreamReader(sourceConfigPath))
                 {
-                    srtConfig = sr.ReadToEnd();
+                    strConfig = sr.ReadToEnd();
                 }
 
                 //save the file
                 using (StreamWriter sw = new StreamWriter(destConfigPath))
                 {
-                    sw.Write(srtConfig);
+                    sw.Write(strConfig);
                 }
 
                 //Protect the source config if it was encrypted
